@@ -1,0 +1,62 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Public Class Service1
+    Inherits System.ServiceProcess.ServiceBase
+
+    'Component overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    ' The main entry point for the process
+    <MTAThread()> _
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Public Shared Sub Main()
+        Dim ServicesToRun() As System.ServiceProcess.ServiceBase
+
+        ' More than one NT Service may run within the same process. To add
+        ' another service to this process, change the following line to
+        ' create a second service object.
+        ServicesToRun = New System.ServiceProcess.ServiceBase() {New Service1}
+
+        ' Run blocks while the services run and hands control to the service controller, which
+        ' calls OnStart and OnStop.
+        System.ServiceProcess.ServiceBase.Run(ServicesToRun)
+    End Sub
+
+    'Required by the Component Designer
+    Private components As System.ComponentModel.IContainer
+
+    ' NOTE: The following procedure is required by the Component Designer
+    ' It can be modified using the Component Designer.  
+    ' Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        ' 
+        ' Service1
+        ' 
+        Me.ServiceName = "Service1"
+
+    End Sub
+
+    ''' <summary>
+    ''' The service controller waits for OnStart to return before it reports the service as started,
+    ''' so this should return promptly.
+    ''' </summary>
+    Protected Overrides Sub OnStart(ByVal args() As String)
+        IPCListen()
+    End Sub
+
+    ''' <summary>
+    ''' Nothing started in OnStart keeps running, so there is nothing to release here.
+    ''' </summary>
+    Protected Overrides Sub OnStop()
+
+    End Sub
+End Class
