@@ -22,7 +22,7 @@ Module Main
                 Select Case Environment.OSVersion.Version.Minor
                     Case 0 : strOS = "Windows 95"
                     Case 10
-                        If Environment.OSVersion.Version.Revision.ToString() = "2222A" Then
+                        If (Environment.OSVersion.Version.Build And &HFFFF) = 2222 Then
                             strOS = "Windows 98 Second Edition"
                         Else
                             strOS = "Windows 98"

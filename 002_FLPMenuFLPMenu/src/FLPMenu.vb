@@ -124,16 +124,19 @@ Public Class FLPMenu
         ' The name must match the embedded resource name, including the "FLPMenu." prefix.
         IconStream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(filename)
         img = New System.Drawing.Bitmap(IconStream)
-        IconStream.Close()
 
         ' Draw the icon
         e.Graphics.DrawImage(img, 1, nTop + 2, 16, 16)
 
         ' Draw the string
-        e.Graphics.DrawString(e.MenuItem.Caption, SystemInformation.MenuFont, New System.Drawing.SolidBrush(e.ForeColor), 17, nTop + 2)
+        Using textBrush As New System.Drawing.SolidBrush(e.ForeColor)
+            e.Graphics.DrawString(e.MenuItem.Caption, SystemInformation.MenuFont, textBrush, 17, nTop + 2)
+        End Using
 
         ' Please do not forget to dispose the Bitmap object or else leak.
+        ' The Bitmap reads its stream until it is disposed, so the stream is closed after it.
         img.Dispose()
+        IconStream.Close()
 
         ' Draw the focus rectangle
         e.DrawFocusRectangle()
