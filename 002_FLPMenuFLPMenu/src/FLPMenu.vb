@@ -108,16 +108,11 @@ Public Class FLPMenu
 
         e.DrawBackground()
 
-        Dim nWidth As Integer
-        Dim nHeight As Integer
         Dim nTop As Integer
         Dim img As System.Drawing.Bitmap
         Dim IconStream As System.IO.Stream
 
         ' Load the icon here
-
-        nWidth = e.Bounds.Width
-        nHeight = e.Bounds.Height
 
         nTop = e.Bounds.Top
 
