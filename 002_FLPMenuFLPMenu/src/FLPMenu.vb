@@ -79,19 +79,19 @@ Public Class FLPMenu
         End Select
     End Function
 
-    Private Sub SendArguments(ByVal ApplicationPath As String, ByVal sOutput As String)
+    Private Sub SendArguments(ByVal ApplicationPath As String, ByVal sVerb As String)
         ' Each call overwrites this fixed temp file with the selected paths, one per line. It
         ' is written before the process starts, so the application can read it on startup.
         System.IO.File.WriteAllLines(My.Computer.FileSystem.SpecialDirectories.Temp & "\flpmenuargs.tmp", TargetFiles)
-        Dim m_process As New System.Diagnostics.Process
-        With m_process.StartInfo
+        Dim process As New System.Diagnostics.Process
+        With process.StartInfo
             .UseShellExecute = True
             ' Only the verb is passed on the command line; the paths travel through the temp
             ' file.
-            .Arguments = sOutput
+            .Arguments = sVerb
             .FileName = ApplicationPath
         End With
-        m_process.Start()
+        process.Start()
     End Sub
 
     Protected Overrides Sub OnMeasureMenuItem(ByVal e As LogicNP.EZShellExtensions.EZSMeasureItemEventArgs)
